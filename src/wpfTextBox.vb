@@ -315,7 +315,7 @@ Public Class wpfTextBox
                                 blnRet = True
                             End If
                         ElseIf Not mfnc_blnCheckBlackList() Then
-                            _ErrorMessage = "ブラックリストに指定されていない文字列があります。"
+                            _ErrorMessage = "ブラックリストに指定されている文字列があります。"
                         Else
                             blnRet = True
                         End If
