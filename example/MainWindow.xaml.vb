@@ -1,0 +1,7 @@
+Class MainWindow
+
+    Private Sub ShowError(ByVal ErrorMessage As String)
+        ErrorText.Text = ErrorMessage
+    End Sub
+
+End Class
