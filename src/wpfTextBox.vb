@@ -366,11 +366,14 @@ Public Class wpfTextBox
                             Exit Try
                         End If
 
-                        ' A MaxDate left at its default means no upper limit. Time values are
-                        ' checked against MaxDate in the same way.
+                        ' A MaxDate or MinDate left at its default means no limit. Time values are
+                        ' checked against MaxDate and MinDate in the same way.
                         If _MaxDate <> Nothing AndAlso _MaxDate < Date.Parse(stTarget) Then
                             ' 指定最大値より大きい場合はエラー
                             _ErrorMessage = "入力値が " & Format(_MaxDate, _FormatString) & " を超えています。"
+                        ElseIf _MinDate <> Nothing AndAlso Date.Parse(stTarget) < _MinDate Then
+                            ' 指定最小値より小さい場合はエラー
+                            _ErrorMessage = "入力値が " & Format(_MinDate, _FormatString) & " を下回っています。"
                         Else
                             ' With "HH:mm", "9:5" becomes "09:05".
                             Text = Format(Date.Parse(stTarget), _FormatString)
