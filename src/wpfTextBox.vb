@@ -334,16 +334,16 @@ Public Class wpfTextBox
                         End If
                         ' A bound of 0 means no bound, so MaxValue or MinValue cannot limit the
                         ' value at exactly zero.
-                        If 0 <> _MaxValue AndAlso _MaxValue < Double.Parse(stTarget) Then
+                        If 0 <> _MaxValue AndAlso _MaxValue < CDbl(stTarget) Then
                             ' 指定最大値より大きい場合はエラー
                             _ErrorMessage = "入力値が " & _MaxValue.ToString(_FormatString) & " を超えています。"
-                        ElseIf 0 <> _MinValue AndAlso Double.Parse(stTarget) < _MinValue Then
+                        ElseIf 0 <> _MinValue AndAlso CDbl(stTarget) < _MinValue Then
                             ' 指定最小値より小さい場合はエラー
                             _ErrorMessage = "入力値が " & _MinValue.ToString(_FormatString) & " を下回っています。"
                         Else
                             ' Text is rewritten in the display format. With "#,##0", "1234.6"
                             ' becomes "1,235", and the fraction is lost.
-                            Text = Format(Double.Parse(stTarget), _FormatString)
+                            Text = Format(CDbl(stTarget), _FormatString)
                             blnRet = True
                         End If
                     Case DataTypeMember.Date, DataTypeMember.Time
